@@ -5,7 +5,7 @@
 Public Class frmMain
     Inherits Form
 
-    Friend tblMain As New TableLayoutPanel
+    Private tblMain As New TableLayoutPanel
     Friend lblVersion, lblInstDir, lblSourceDir As New Label
     Friend lstPartners As New ListBox
     Friend WithEvents btnDelete, btnSave, btnRemove, btnService As New Button
