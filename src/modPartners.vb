@@ -42,7 +42,7 @@ Module modPartners
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
-        Part.Close()
+        If Not Part Is Nothing Then Part.Close()
     End Sub
 
     ''' <summary>
@@ -62,11 +62,12 @@ Module modPartners
             'Delete the Profile Associated With this Partner
             Src = Environ("APPDATA") & "\microsoft\activesync\profiles\" & PartnerID(id)
             ' The profile folder is named by display name, not subkey, and True deletes its
-            ' contents too. The folder is not touched if the registry deletion fails.
-            IO.Directory.Delete(Src, True)
+            ' contents too. The folder is not touched if the registry deletion fails, nor when the
+            ' partner has no display name, as Src is then the profiles folder itself.
+            If PartnerID(id) <> "" Then IO.Directory.Delete(Src, True)
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
-        Part.Close()
+        If Not Part Is Nothing Then Part.Close()
     End Sub
 End Module

@@ -28,6 +28,7 @@ Module modReg
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
         Return Ver
     End Function
 
@@ -46,6 +47,7 @@ Module modReg
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
         Return InstDir
     End Function
 
@@ -61,6 +63,7 @@ Module modReg
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
         Return InstDir
     End Function
 
@@ -78,6 +81,7 @@ Module modReg
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
 
         Return Tmp
     End Function
@@ -131,6 +135,7 @@ Module modReg
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
 
         Return Tmp
     End Function
@@ -158,6 +163,6 @@ Module modReg
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
-        RegKey.Close()
+        If Not RegKey Is Nothing Then RegKey.Close()
     End Sub
 End Module

@@ -20,6 +20,7 @@ Module modTimeouts
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
         Return Timeout
     End Function
 
@@ -36,6 +37,7 @@ Module modTimeouts
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
         Return Timeout
     End Function
 
@@ -52,6 +54,7 @@ Module modTimeouts
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
         Return Timeout
     End Function
 
@@ -68,6 +71,7 @@ Module modTimeouts
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
+        If Not RegKey Is Nothing Then RegKey.Close()
         Return Timeout
     End Function
 

@@ -94,12 +94,17 @@ Public Class frmMainTests
     <Fact>
     Sub DeletePartnerRemovesKeyAndProfile()
         LayPartners()
+        Registry.CurrentUser.CreateSubKey(Partners & "\\p3").Close()
         Using f = Shown()
             f.lstPartners.SelectedItem = "Pocket_PC"
+            Click(f.btnDelete)
+            'A partner with no display name: no profile folder is deleted
+            f.lstPartners.SelectedItem = ""
             Click(f.btnDelete)
             Assert.Equal({"Smartphone"}, f.lstPartners.Items.Cast(Of String))
         End Using
         Assert.Null(Registry.CurrentUser.OpenSubKey(Partners & "\\p1"))
+        Assert.Null(Registry.CurrentUser.OpenSubKey(Partners & "\\p3"))
         Assert.False(IO.Directory.Exists(IO.Path.Combine(Profiles, "Pocket_PC")))
         Assert.Equal("Smartphone", GetValue(Registry.CurrentUser, Partners & "\\p2", "DisplayName"))
         Assert.True(IO.Directory.Exists(IO.Path.Combine(Profiles, "Smartphone")))
