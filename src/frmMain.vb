@@ -68,6 +68,8 @@ Public Class frmMain
     Private Sub ShowPartners()
         GetPartners()
         lstPartners.Items.Clear()
+        ' GetPartners leaves PartnerKey Nothing when there is no Partners key yet
+        If PartnerKey Is Nothing Then Return
         For i As Integer = 0 To PartnerKey.Length - 1
             ' A partner with no DisplayName still takes its row, as an empty one.
             lstPartners.Items.Add(PartnerID(i) & "")

@@ -89,6 +89,13 @@ Public Class frmMainTests
         Using f = Shown()
             Assert.Equal({"Pocket_PC", "Smartphone"}, f.lstPartners.Items.Cast(Of String).OrderBy(Function(s) s))
         End Using
+        'As on a first start with no partnership made yet
+        Registry.CurrentUser.DeleteSubKeyTree(Partners)
+        PartnerKey = Nothing
+        Using f = Shown()
+            Assert.True(f.Visible)
+            Assert.Empty(f.lstPartners.Items)
+        End Using
     End Sub
 
     <Fact>
