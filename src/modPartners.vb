@@ -30,13 +30,13 @@ Module modPartners
     'this sub will get the partner name from the "Display Name" value
     Private Sub GetPartnerIDs(ByVal key As String, ByVal cnt As Integer)
         Dim Part As RegistryKey
-        Dim id As String = "SOFTWARE\\Microsoft\\Windows CE Services\\Partners\\" & key
+        Dim KeyPath As String = "SOFTWARE\\Microsoft\\Windows CE Services\\Partners\\" & key
         Try
             ' Grows PartnerID one slot per partner and keeps earlier names, so index cnt lines up
             ' with PartnerKey.
             ReDim Preserve PartnerID(cnt)
             'Open the ActiveSync\Partners\SubkeyFromAbove Key for reading
-            Part = Registry.CurrentUser.OpenSubKey(id, False)
+            Part = Registry.CurrentUser.OpenSubKey(KeyPath, False)
             ' A partner with no DisplayName leaves Nothing in its slot.
             PartnerID(cnt) = Part.GetValue("DisplayName")
         Catch ex As Exception

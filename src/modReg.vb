@@ -53,18 +53,18 @@ Module modReg
 
     Function GetSourceDir() As String
         Dim RegKey As RegistryKey
-        Dim InstDir As String
+        Dim SourceDir As String
 
         Try
             'open subkey for reading
             RegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Microsoft\\Windows CE Services", False)
             'Read the value of the SourceDir
-            InstDir = RegKey.GetValue("SourceDir").ToString
+            SourceDir = RegKey.GetValue("SourceDir").ToString
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
         If Not RegKey Is Nothing Then RegKey.Close()
-        Return InstDir
+        Return SourceDir
     End Function
 
     'Stores whether the Guest Only setting is enabled or not

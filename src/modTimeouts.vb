@@ -76,15 +76,14 @@ Module modTimeouts
     End Function
 
     ''' <summary>
-    ''' The subkey argument is a value name under Windows CE Services, not a subkey. An Integer
-    ''' argument is stored as a DWORD.
+    ''' Writes the named value under Windows CE Services. An Integer value is stored as a DWORD.
     ''' </summary>
-    Sub SaveTimeout(ByVal subkey As String, ByVal value As Integer)
+    Sub SaveTimeout(ByVal valueName As String, ByVal value As Integer)
         Dim RegKey As RegistryKey
         Try
             'Open subkey for writing
             RegKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Microsoft\\Windows CE Services", True)
-            RegKey.SetValue(subkey, value)
+            RegKey.SetValue(valueName, value)
         Catch ex As Exception
             MsgBox(Err.Number & vbCrLf & Err.Description)
         End Try
