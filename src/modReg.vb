@@ -20,7 +20,7 @@ Module modReg
             Ver = Ver & Tmp & " "
             ' Only the first character is compared, so any major version starting with 3 returns
             ' just "major.minor " with no build number.
-            If CType(Mid(Ver, 1, 1), Double) <> 3 Then
+            If Mid(Ver, 1, 1) <> 3 Then
                 'Read the value of the build number
                 Tmp = RegKey.GetValue("BuildNumber").ToString
                 Ver = Ver & "Build Number " & Tmp
